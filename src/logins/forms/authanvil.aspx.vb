@@ -169,6 +169,7 @@ Public Class logins_forms_authanvil
             Dim wresp As HttpWebResponse = DirectCast(wreq.GetResponse(), HttpWebResponse)
 
             If wresp.StatusCode = HttpStatusCode.OK Then
+                wresp.Close()
 
                 Dim client As New AuthAnvil.TokenValidatorSoapClient(binding, New EndpointAddress(uri))
                 client.Endpoint.ListenUri = uri
