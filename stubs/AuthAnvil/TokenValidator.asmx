@@ -1,1 +1,1 @@
-<%@ WebService Class="TokenValidator" %>
+<%@ WebService Class="AuthAnvil.TokenValidator" %>
