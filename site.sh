@@ -5,7 +5,8 @@ cd "$(dirname "$0")"
 mkdir -p .run src/App_Data/Mail
 dotnet build src/App.vbproj
 dotnet build stubs/AuthAnvil/AuthAnvil.vbproj
-[ -f .run/cert.pem ] || openssl req -x509 -newkey rsa:2048 -nodes -subj /CN=localhost -addext subjectAltName=DNS:localhost -keyout .run/key.pem -out .run/cert.pem
+# cert-sync drops a new certificate whose subject is an old one's: each gets its own
+openssl req -x509 -newkey rsa:2048 -nodes -subj "/CN=localhost/O=$(date +%s%N)" -addext subjectAltName=DNS:localhost -keyout .run/key.pem -out .run/cert.pem
 cert-sync --quiet --user .run/cert.pem
 trap 'kill $pids' EXIT
 fastcgi-mono-server4 /applications=/:$PWD/src/ /socket=tcp:127.0.0.1:9000 > .run/site.log 2>&1 & pids=$!
