@@ -29,7 +29,7 @@ Namespace Passwordstate
         End Sub
 
         Public Function QueryUser(Data As XDocument, UserID As String) As XElement
-            Return data.Root.<User>.First(Function(u) u.@UserID = UserID)
+            Return Data.Root.<User>.First(Function(u) u.@UserID = UserID)
         End Function
 
     End Module
