@@ -33,18 +33,18 @@ Public Class AuthAnvilTests
         Return Send(Page, "Username", Username, "Passcode", Passcode, "__EVENTTARGET", "LogonButton")
     End Function
 
-    ' Signs in with one setting changed for this session only
-    Private Sub SignIn(Name As String, Value As String)
-        Dim data = XDocument.Load(DataFile)
-        Dim setting = data.Root.<Settings>.First().Attribute(Name)
-        Dim saved = setting.Value
-        setting.Value = Value
+    ' Signs in with values of the data changed for this session only
+    Private Sub SignIn(ParamArray Changes() As String)
+        Dim saved = File.ReadAllText(DataFile)
+        Dim data = XDocument.Parse(saved)
+        For i = 0 To Changes.Length - 1 Step 2
+            data.Root.Elements.Attributes(Changes(i)).First().Value = Changes(i + 1)
+        Next
         data.Save(DataFile)
         Try
             SignIn()
         Finally
-            setting.Value = saved
-            data.Save(DataFile)
+            File.WriteAllText(DataFile, saved)
         End Try
     End Sub
 
@@ -68,14 +68,14 @@ Public Class AuthAnvilTests
 
     <Fact>
     Public Sub WrongPasscodes()
-        SignIn()
+        SignIn("AuthAnvilUsernameReadOnly", "False", "AuthAnvilUsername", "jdoe")
+        Assert.Null(Logon("1234567890"))
         Dim mails = Directory.GetFiles(MailFolder).Length
-        Assert.Null(Logon("0000"))
+        Assert.Null(Logon("0000", "jdoe"))
         Assert.Equal("Status: Incorrect Username or Passcode", Status())
         Assert.Equal(mails + 1, Directory.GetFiles(MailFolder).Length)
         Assert.Equal("Failed Login Attempt", XDocument.Load(DataFile).Root.<Audit>.Last().@Activity)
-        Logon("0000")
-        Assert.Equal("/error/bruteforcelockout.aspx", Logon("0000"))
+        Assert.Equal("/error/bruteforcelockout.aspx", Logon("0000", "jdoe"))
         Assert.Equal("/error/bruteforcelockout.aspx", Send(Page))
     End Sub
 

@@ -140,7 +140,7 @@ Public Class logins_forms_authanvil
         StatusLabel.ForeColor = Drawing.Color.FromArgb(119, 119, 119)
 
         Timer1.Enabled = False
-        Counter = 0
+        Session("Counter") = 0
 
         If Username.Text = "" Then
             StatusLabel.Text = "Status: Username cannot be blank."
@@ -175,7 +175,7 @@ Public Class logins_forms_authanvil
                 client.Endpoint.ListenUri = uri
 
 
-                If client.Authenticate(Username.Text, Passcode.Text, Session("AuthAnvilTokenType"), Session("AuthAnvilSiteID")) = True Then
+                If Username.Text = Session("AuthAnvilUsername") AndAlso client.Authenticate(Username.Text, Passcode.Text, Session("AuthAnvilTokenType"), Session("AuthAnvilSiteID")) = True Then
 
                     Session("Authenticated") = "True"
                     Session("LoginFailureCount") = 0
@@ -229,13 +229,13 @@ Public Class logins_forms_authanvil
 
     Protected Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
 
-        Counter = Counter + 1
+        Session("Counter") = Session("Counter") + 1
 
-        If Counter = 6 Then
+        If Session("Counter") = 6 Then
             StatusLabel.Text = "Status: Awaiting Login"
             StatusLabel.ForeColor = Drawing.Color.FromArgb(119, 119, 119)
             Timer1.Enabled = False
-            Counter = 0
+            Session("Counter") = 0
             Passcode.Focus()
         End If
 
