@@ -22,8 +22,6 @@ Public Class logins_forms_authanvil
     Protected WithEvents StatusLabel As System.Web.UI.WebControls.Label
     Protected WithEvents form1 As System.Web.UI.HtmlControls.HtmlForm
 
-    Public Shared Counter As Integer = 0
-
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         If Not Page.IsPostBack Then
