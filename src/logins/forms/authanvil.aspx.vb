@@ -26,7 +26,7 @@ Public Class logins_forms_authanvil
 
         If Not Page.IsPostBack Then
 
-            Session.Timeout = "1440" ' Setting this session variable here because if it set in web.config, then switching between AD/No AD causes problems
+            Session.Timeout = 1440 ' Setting this session variable here because if it set in web.config, then switching between AD/No AD causes problems
             Dim css As String = Environment.NewLine & Passwordstate.Common.ReturnCSSStyling()
 
             If Session("BackgroundFileName") IsNot Nothing AndAlso Session("BackgroundFileName") <> "" Then
@@ -216,7 +216,7 @@ Public Class logins_forms_authanvil
 
         Catch ex As System.Exception
 
-            StatusLabel.Text = ex.Message.ToString()
+            StatusLabel.Text = ex.Message
             StatusLabel.ForeColor = Drawing.Color.Red
             Timer1.Enabled = True
 
